@@ -17,8 +17,13 @@ Public Class Form1
         Dim screenHeight As Integer = Screen.PrimaryScreen.Bounds.Height
         PH5_DFU = False
         spath = Directory.GetCurrentDirectory()
-        ' Resolved against the current directory, not the executable's folder.
-        myProcess = Process.Start(spath + "\DfuSeDemo.exe") 'start DFU
+        ' Resolved against the current directory, not the executable's folder; without the tool
+        ' there, the program says so and goes on.
+        Try
+            myProcess = Process.Start(spath + "\DfuSeDemo.exe") 'start DFU
+        Catch ex As Exception
+            MsgBox(ex.Message, vbOKOnly, "PH_CINQUE")
+        End Try
         With Me
             ' On a 1920x1080 screen this gives (400, 234).
             .Location = New Point(CInt(screenWidth / 2 - 560), CInt(screenHeight / 2 - 306))

@@ -30,7 +30,7 @@ Public Class Form1Tests
     End Sub
 
     ' MsgBox is modal: a timer records the captions of the message boxes and closes them.
-    Private Function ClickConnect() As List(Of String)
+    Private Function CaptionsShownBy(action As Action) As List(Of String)
         Dim captions As New List(Of String)
         Dim closer As New Timer With {.Interval = 200}
         AddHandler closer.Tick, Sub()
@@ -39,11 +39,15 @@ Public Class Form1Tests
                                         box.Close()
                                     Next
                                 End Sub
-        form.Show()
         closer.Start()
-        form.Button1.PerformClick()
+        action()
         closer.Dispose()
         Return captions
+    End Function
+
+    Private Function ClickConnect() As List(Of String)
+        form.Show()
+        Return CaptionsShownBy(AddressOf form.Button1.PerformClick)
     End Function
 
     <Fact>
@@ -68,6 +72,18 @@ Public Class Form1Tests
 
         Assert.True(form.IsDisposed)
         Assert.True(myProcess.WaitForExit(10000))
+    End Sub
+
+    <Fact>
+    Public Sub StartWithoutTheDfuToolInTheCurrentFolderSaysSoAndStillQuits()
+        myProcess = Nothing
+        Directory.CreateDirectory(tree)
+        Directory.SetCurrentDirectory(tree)
+
+        Assert.Equal({"PH_CINQUE"}, CaptionsShownBy(AddressOf form.Show))
+        Assert.True(form.Visible)
+        form.Button2.PerformClick()
+        Assert.True(form.IsDisposed)
     End Sub
 
     <Fact>
