@@ -79,9 +79,10 @@ Public Class Form1
                 Next
                 _serialPort.Write(vbCrLf)
 
-                ' Exits only when DataReceivedHandler clears _continue; DoEvents keeps the window
-                ' responsive meanwhile.
-                While _continue
+                ' Exits when DataReceivedHandler clears _continue, or after 5 s (the long read timeout)
+                ' if CINQUE sends nothing back; DoEvents keeps the window responsive meanwhile.
+                Dim waiting = Stopwatch.StartNew()
+                While _continue And waiting.ElapsedMilliseconds < 5000
                     Application.DoEvents()
                     Thread.Sleep(50)
                 End While
