@@ -114,6 +114,7 @@ Public Class Form1
             End If
             _serialPort.WriteTimeout = 500
 
+            RemoveHandler _serialPort.DataReceived, AddressOf DataReceivedHandler ' attached once, however many clicks
             AddHandler _serialPort.DataReceived, AddressOf DataReceivedHandler
             _serialPort.Open()
             _serialPort.DiscardInBuffer()
