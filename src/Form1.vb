@@ -45,8 +45,9 @@ Public Class Form1
         ' premendo connetti ci preoccupiamo di verificare se il PH_5 è connesso via seriale
         Dim logBox As String
         Dim searcher = New ManagementObjectSearcher("SELECT * FROM Win32_SerialPort")
+        Dim ports = searcher.Get
         PH5_connected = False
-        For Each port As ManagementObject In searcher.Get
+        For Each port As ManagementObject In ports
             logBox = "Unknown"
             If InStr(port.Properties("PNPDeviceID").Value, "VID_0403&PID_7CFF") <> 0 Then logBox = "RC_Touch"
             ' If several ports match, the last one enumerated sets com_port.
@@ -57,6 +58,8 @@ Public Class Form1
             End If
             If InStr(port.Properties("PNPDeviceID").Value, "VID_0483&PID_374B") <> 0 Then logBox = "STM32Nucleo"
         Next
+        ports.Dispose()
+        searcher.Dispose()
 
         If PH5_connected = False Then
             MsgBox("CINQUE non trovato", vbOKOnly, "PH_CINQUE")

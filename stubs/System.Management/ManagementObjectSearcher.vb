@@ -2,6 +2,7 @@
 ' SELECT * FROM Win32_SerialPort with the USB serial ports that Linux lists in sysfs under the folder
 ' named by the environment variable WMI_ROOT ("/" when it is unset).
 Public Class ManagementObjectSearcher
+    Inherits ComponentModel.Component
     Private ReadOnly queryString As String
 
     Public Sub New(queryString As String)
@@ -43,6 +44,11 @@ End Class
 
 Public Class ManagementObjectCollection
     Inherits List(Of ManagementObject)
+    Implements IDisposable
+
+    ' The ports are read in full by Get, so nothing stays open.
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
 End Class
 
 Public Class ManagementObject
