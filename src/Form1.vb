@@ -5,7 +5,6 @@ Imports System.Management
 Public Class Form1
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
-            Dim y = Me.Height
             ' Errors are ignored, including when the DFU tool has already exited or never started.
             myProcess.CloseMainWindow()
         Catch ex As Exception
@@ -136,7 +135,6 @@ Public Class Form1
         Me.Dispose()
     End Sub
     Private Shared Sub DataReceivedHandler(sender As Object, e As SerialDataReceivedEventArgs)
-        Dim sp As SerialPort = CType(sender, SerialPort)
         While _continue = True
             Try
                 Dim for_asc As String = _serialPort.ReadChar
